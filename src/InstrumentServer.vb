@@ -191,15 +191,15 @@ Public Class NormalizationValidator
 
             'Check if Normalization Data Exists
             Select Case m_InstServer.MeasState.MeasurementObj.Settings.PortMode
-                Case ePortsEnabled.ePort1_Port2
+                Case ePortsEnabled.BothPortsEnabled
                     If Not (CheckNormDataExists(m_InstServer.NormState.NormalizationObj.Results.Port1)) Or Not CheckNormDataExists(m_InstServer.NormState.NormalizationObj.Results.Port2) Then
                         Return
                     End If
-                Case ePortsEnabled.ePort1
+                Case ePortsEnabled.Port1Enabled
                     If Not (CheckNormDataExists(m_InstServer.NormState.NormalizationObj.Results.Port1)) Then
                         Return
                     End If
-                Case ePortsEnabled.ePort2
+                Case ePortsEnabled.Port2Enabled
                     If Not (CheckNormDataExists(m_InstServer.NormState.NormalizationObj.Results.Port2)) Then
                         Return
                     End If

@@ -91,12 +91,12 @@ Public Class ODAEnvironmentalExportToFile
 
             ' * Environmental System adds calibrations for all ports all the same
             Select Case orefIS.MeasState.MeasurementObj.Settings.PortMode
-                Case ODACommon.ePortsEnabled.Port_1_And_2
+                Case ODACommon.ePortsEnabled.BothPortsEnabled
                     fPort1 = True
                     fPort2 = True
-                Case ODACommon.ePortsEnabled.Port_1
+                Case ODACommon.ePortsEnabled.Port1Enabled
                     fPort1 = True
-                Case ODACommon.ePortsEnabled.Port_2
+                Case ODACommon.ePortsEnabled.Port2Enabled
                     fPort2 = True
             End Select
 
@@ -344,7 +344,7 @@ Public Class ODAEnvironmentalExportToFile
                     ' Swept mode adds one column (trace points) and stepped mode adds two (step
                     ' size and samples per wavelength). The column count therefore follows the
                     ' dispersion mode.
-                    If .DispersionMode = ODACommon.eDispersionMode.Swept Then
+                    If .DispersionMode = ODACommon.eDispersionMode.GDCDSwept Then
                         measLabelsOutputLine = measLabelsOutputLine & sTitle & "Trace Points: " & COLUMN_DELIMETER
                         measDataOutputLine &= .Resolution.TracePointsSweptMode.ToString + COLUMN_DELIMETER
                     Else
@@ -396,7 +396,7 @@ Public Class ODAEnvironmentalExportToFile
                     measLabelsOutputLine = measLabelsOutputLine & sTitle & "TLS Power Level(dBm): " & COLUMN_DELIMETER
                     measDataOutputLine &= .TLSParams.TLSHighPower.ToString & COLUMN_DELIMETER
 
-                    If .DispersionMode = ODACommon.eDispersionMode.Swept Then
+                    If .DispersionMode = ODACommon.eDispersionMode.GDCDSwept Then
                         measLabelsOutputLine = measLabelsOutputLine & sTitle & "Trace Points: " & COLUMN_DELIMETER
                         measDataOutputLine &= .Resolution.TracePointsSweptMode.ToString + COLUMN_DELIMETER
                     Else
