@@ -249,6 +249,7 @@ Public Class ODAExportToFile
 				End If
 			End If
 			Dim sTime As String = Format(Now, "dddd MMM d yyyy") & Format(Now, " hh:mm:ss tt")
+			RecordDivider(sTime, aExportList)
 
 			If (mDoTraceWithState) Then
 				FormatStateCSV(orefIS.MeasState, aExportList)

@@ -71,7 +71,14 @@ Public Class FileTests
         For i As Integer = 1 To 3
             Server.SystemUtility.ExportCSV()
         Next
-        Assert.Equal(2, File.ReadAllLines(CsvFile).Count(Function(l) l = "Measurement State Settings"))
+        Dim Lines() As String = File.ReadAllLines(CsvFile)
+        Assert.Equal(2, Lines.Count(Function(l) l = "Measurement State Settings"))
+        Assert.Equal(2, Lines.Count(Function(l) l.Contains("Record Divider")))
+        For i As Integer = 0 To Lines.Length - 1
+            If Lines(i) <> "Measurement State Settings" Then Continue For
+            Assert.Contains("Record Divider", Lines(i - 5))
+            Assert.StartsWith("Time Of Collection: ", Lines(i - 3))
+        Next
     End Sub
 
     <Fact>
