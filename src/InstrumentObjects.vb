@@ -227,13 +227,14 @@ Namespace Global.Agilent.RALVITRA.Ag86038x.InstrumentObjects
 
         ''' <summary>
         ''' The Results take their header values from Settings. Unless SimulateSettingsOnly, each
-        ''' port that PortMode enables gets the traces of the simulated fibre on that grid.
+        ''' port that PortMode enables gets the traces of the simulated fibre on that grid; the other
+        ''' port has none.
         ''' </summary>
         Public Sub DoSimulateMode()
             Dim Points As Integer = Results.TakeSettings(Settings)
             If SimulateSettingsOnly Then Exit Sub
-            If Settings.PortMode <> ePortsEnabled.Port2Enabled Then SimulateFiber(Results.Port1, Points)
-            If Settings.PortMode <> ePortsEnabled.Port1Enabled Then SimulateFiber(Results.Port2, Points)
+            If Settings.PortMode = ePortsEnabled.Port2Enabled Then Results.Port1 = New ODAMeasPort("Port 1") Else SimulateFiber(Results.Port1, Points)
+            If Settings.PortMode = ePortsEnabled.Port1Enabled Then Results.Port2 = New ODAMeasPort("Port 2") Else SimulateFiber(Results.Port2, Points)
         End Sub
 
         Private Sub SimulateFiber(ByVal Port As ODAMeasPort, ByVal Points As Integer)

@@ -29,6 +29,13 @@ Public Class MeasurementTests
         Assert.NotSame(Settings, Copy)
         Settings.XAxisParams.XAxisStart = 1535
         Assert.Equal(1540, Copy.XAxisParams.XAxisStart)
+
+        Done.Reset()
+        Settings.PortMode = ePortsEnabled.Port2Enabled
+        Server.Trigger(enumAcquisitionMode.SINGLE)
+        Assert.True(Done.WaitOne(TIMEOUT_MS))
+        Assert.Null(Results.Port1.GD.RawData)
+        Assert.Equal(401, Results.Port2.GD.RawData.Length)
     End Sub
 
     <Theory>
