@@ -10,7 +10,7 @@ Public Class ODASerialFileIO
     Dim mvarGenerateTheFilename As Boolean = False
 
     Dim oTheState As New CompleteState
-    Dim Serializer As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+    Dim Serializer As New Runtime.Serialization.Formatters.Binary.BinaryFormatter() With {.Binder = New StateTypesBinder()}
 
 
     Property NameFile() As String
@@ -119,5 +119,21 @@ Public Class ODASerialFileIO
     Public Sub New()
 
     End Sub
+
+    ''' <summary>
+    ''' A state file holds only this library's own types. Any other type that a file names is
+    ''' refused before an object of it is made.
+    ''' </summary>
+    Private Class StateTypesBinder
+        Inherits Runtime.Serialization.SerializationBinder
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim oType As Type = GetType(CompleteState).Assembly.GetType(typeName)
+            If oType Is Nothing Then
+                Throw New Runtime.Serialization.SerializationException("Not a state file type: " & typeName)
+            End If
+            Return oType
+        End Function
+    End Class
 
 End Class

@@ -32,7 +32,20 @@ Public Class FileTests
         Assert.Throws(Of ODA_FileIOException)(Sub() Server.SystemUtility.RecallBinary(TempPath("missing.oda")))
         File.WriteAllText(StateFile, "not a state file")
         Assert.Throws(Of ODA_FileIOException)(Sub() Server.SystemUtility.RecallBinary(StateFile))
+        Using Foreign As New FileStream(StateFile, FileMode.Create)
+            Dim Formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+            Formatter.Serialize(Foreign, New ForeignObject())
+        End Using
+        Assert.Throws(Of ODA_FileIOException)(Sub() Server.SystemUtility.RecallBinary(StateFile))
+        Assert.False(ForeignObject.Restored)
     End Sub
+
+    <Serializable()> Private Class ForeignObject
+        Public Shared Restored As Boolean
+        <Runtime.Serialization.OnDeserialized()> Private Sub Restore(ByVal Context As Runtime.Serialization.StreamingContext)
+            Restored = True
+        End Sub
+    End Class
 
     <Fact>
     Public Sub ExportCSVWritesStatePortAnalysisAndNormalizationSections()
