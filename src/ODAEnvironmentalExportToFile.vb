@@ -107,11 +107,11 @@ Public Class ODAEnvironmentalExportToFile
             ' * Only collect data if this parameter is false or if this parameter is
             ' * true, only collect every Nth sweep
             If m_ODAExportToFileObj.CollectAfterMeasurement = True Then
-                ' The counter goes up once per sweep, and a record is written only when it equals
+                ' The counter goes up once per sweep, and a record is written only when it reaches
                 ' CollectionFrequency. WriteToFile puts it back to 0. With a frequency of 3,
                 ' sweeps 1 and 2 return here and sweep 3 is written.
                 m_ODAExportToFileObj.CollectSweepCtr += 1
-                If m_ODAExportToFileObj.CollectSweepCtr <> m_ODAExportToFileObj.CollectionFrequency Then
+                If m_ODAExportToFileObj.CollectSweepCtr < m_ODAExportToFileObj.CollectionFrequency Then
                     Exit Sub
                 End If
             End If

@@ -238,13 +238,13 @@ Public Class ODAExportToFile
 		Dim bCollectAfterMeasurement As Boolean = True
 		Try
 			aExportList.Clear()
-			' Every call counts a sweep, but a file is written only when the counter equals
-			' CollectionFrequency exactly. With a frequency of 3, sweeps 3, 6 and 9 are
+			' Every call counts a sweep, but a file is written only when the counter reaches
+			' CollectionFrequency. With a frequency of 3, sweeps 3, 6 and 9 are
 			' written, because WriteToFile resets the counter to 0 after each append. The list
 			' has already been cleared when this returns.
 			If (mCollectAfterMeasurement = bCollectAfterMeasurement) Then
 				mCollectSweepCtr = mCollectSweepCtr + 1
-				If (mCollectSweepCtr <> mCollectionFrequency) Then
+				If (mCollectSweepCtr < mCollectionFrequency) Then
 					Return
 				End If
 			End If
@@ -371,8 +371,8 @@ Public Class ODAExportToFile
 				If (mCollectAfterMeasurement) Then
 					' Create a file stream for this exported array of strings and write it to disk.
 					ufsFile = New FileStream(sNameFile, FileMode.Append)
-					' Reset after the free-space check passes and before the file is opened,
-					' so an insufficient-space failure leaves the counter unchanged.
+					' Reset after the free-space check passes and the file is opened, so a
+					' failure to get space or to open leaves the counter unchanged.
 					mCollectSweepCtr = 0
 				Else
 					ufsFile = New FileStream(sNameFile, FileMode.Create, FileAccess.Write, FileShare.None)

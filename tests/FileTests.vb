@@ -92,6 +92,16 @@ Public Class FileTests
             Assert.Contains("Record Divider", Lines(i - 5))
             Assert.StartsWith("Time Of Collection: ", Lines(i - 3))
         Next
+
+        ' A failed write leaves the count past the frequency; the next sweep is still written.
+        For Each Environmental As Boolean In {False, True}
+            Dim Folder As String = Path.Combine(Path.GetDirectoryName(TempPath("collect.csv")), "later")
+            Server.SystemUtility.ExportCSV(Path.Combine(Folder, "collect.csv"), True, False, Environmental, True, 1)
+            Assert.ThrowsAny(Of Exception)(Sub() Server.SystemUtility.ExportCSV())
+            Directory.CreateDirectory(Folder)
+            Server.SystemUtility.ExportCSV()
+            Assert.True(File.Exists(Path.Combine(Folder, "collect.csv")))
+        Next
     End Sub
 
     <Fact>
