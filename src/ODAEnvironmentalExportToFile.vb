@@ -99,6 +99,8 @@ Public Class ODAEnvironmentalExportToFile
                 Case ODACommon.ePortsEnabled.Port2Enabled
                     fPort2 = True
             End Select
+            fPort1Norm = fPort1
+            fPort2Norm = fPort2
 
             ' *** NOTE: ****************************************************************
             ' Ignoring Environmental Checkboxes...No relevance for calibration unit.

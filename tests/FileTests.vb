@@ -121,6 +121,8 @@ Public Class FileTests
         Assert.Equal(GD.Max().ToString, Values(Column))
         Assert.Equal(GD.Min().ToString, Values(Column + 1))
         Assert.Equal("MEAS State SettingsStart X-Axis", Labels(1))
+        Assert.Contains("NORM (Env Stats) Port 1 GD Maximum: ", Labels)
+        Assert.Contains("NORM (Env Stats) Port 2 GD Maximum: ", Labels)
         Assert.Equal("1530", Values(1))
 
         Dim Raw() As String = File.ReadAllLines(CsvFile & "raw")
