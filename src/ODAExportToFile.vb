@@ -915,6 +915,8 @@ Public Class ODAExportToFile
 				If sEqnLine.Length = 0 Then
 					Exit Sub
 				End If
+				' A closing CR/LF ends the last line too, so it is written like the others.
+				sEqnLine = sEqnLine & vbCr & vbLf
 
 				nEqLinePosn = sEqnLine.IndexOf(vbCr & vbLf)
 
@@ -927,8 +929,7 @@ Public Class ODAExportToFile
 					End If
 
 					' Each search resumes at the previous CR/LF, so every segment after the
-					' first starts with it, and the Replace below strips it. Text after the
-					' last CR/LF is not written, and an equation with no CR/LF yields no line.
+					' first starts with it, and the Replace below strips it.
 					sCurEqPt = sCurEqPt & COLUMN_DELIMETER & sEqnLine.Substring(nPos, (nEqLinePosn - nPos))
 
 					' Segments with no letter or digit, such as blank lines, are skipped.

@@ -54,7 +54,7 @@ Public Class FileTests
         Dim Trace As ODATrace = Server.MeasState.MeasurementObj.Results.AnalysisData.Graph(1).Trace(1)
         Trace.Data = {10, 10.5, 11.5}
         Trace.MeasurementType = eMeasurementType.GD
-        Trace.Equation = "y = 2x" & vbCrLf
+        Trace.Equation = "y = 2x" & vbCrLf & "r = 0.9"
         Dim CsvFile As String = TempPath("export.csv")
 
         Server.SystemUtility.ExportCSV(CsvFile, True, True, False, False, 1)
@@ -65,7 +65,7 @@ Public Class FileTests
                                         "Measurement Length Data - Port 1", "Length Mode:,AutomaticMode", "Measured Length:,25000,(meters)", "Index Of Refraction (n = ):,1.4682", "Mean DGD:," & Port1.PMD.RawData.Average().ToString & ",(ps)",
                                         "Measurement (Data Relative to Normalization) - Port 2", "X-Axis (nm),GD (ps),Gain/Loss (dB),DGD (ps),PDL (dB),CD X-Axis (nm),CD (ps/nm)",
                                         String.Join(",", 1530, Port1.GD.RawData(0), Port1.Gain.RawData(0), Port1.PMD.RawData(0), Port1.PDL.RawData(0), 1530.05, Port1.CD.RawData(0)),
-                                        "Measurement Type:,GD", "Trace Locale:,Lower Left Graph, Trace B", "Equation:,y =, 2x", "XAxis (nm),GD (ps),CD X-Axis (nm),CD Derived From GD (ps/nm),CD Slope X-Axis (nm),CD Slope (ps/nm^2)",
+                                        "Measurement Type:,GD", "Trace Locale:,Lower Left Graph, Trace B", "Equation:,y =, 2x", ",r =, 0.9", "XAxis (nm),GD (ps),CD X-Axis (nm),CD Derived From GD (ps/nm),CD Slope X-Axis (nm),CD Slope (ps/nm^2)",
                                         String.Join(",", 1530.1, 10.5, 1530.15, 10, ""), String.Join(",", 1530.2, 11.5, ""),
                                         "Normalization State Settings", "Dispersion Measurement Type:,GDCDSwept", "Modulator Bias(V): ,2.5", "Normalization (Raw Data) - Port 2", "X-Axis (nm),GD (ps),Gain/Loss (dB)",
                                         "PDA Port 2", "Modulation Frequency: 2000000000", "Reference Level,Loss (dB),Phase (deg),Phase Noise (deg),Gain Noise (dB)", "2,-5,40,0.03,0.003"}
