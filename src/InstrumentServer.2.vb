@@ -555,11 +555,11 @@ Imports Agilent.RALVITRA.Ag86038x.Engine
         'number of tripoints
         'the macro will peform 3 additional trace points at sweep start
         'the macro will also perform 3 additional trace points at sweep end
-        TracePoints = TracePoints + 3
+        TracePoints = TracePoints + 6
 
         ' The caller's TracePoints is unchanged because it is passed ByVal. Example: IFBW 1000 Hz,
         ' 10 samples per point and 100 points give 0.02995 * 30 / 1000 = 0.0008985 s per sample.
-        ' That makes (0.0008985 * 10 + 1.3265) * 103, about 137.5 seconds.
+        ' That makes (0.0008985 * 10 + 1.3265) * 106, about 141.6 seconds.
         TimeInSeconds = TracePoints * ((timepreTripoint * SamplesPerPoint) + ExtraTripoint)
 
         Return TimeInSeconds

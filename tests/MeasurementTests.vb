@@ -117,7 +117,7 @@ Public Class MeasurementTests
         Dim Base As Double = Server.QuickSetup_SWEPT_TimeEstimate(40, ODASensitivity.eIFBandwidth.bw1000, ODAResolution.eTracePointsSweptMode.tp401)
         Assert.True(Server.QuickSetup_SWEPT_TimeEstimate(80, ODASensitivity.eIFBandwidth.bw1000, ODAResolution.eTracePointsSweptMode.tp401) > Base)
         Assert.True(Server.QuickSetup_SWEPT_TimeEstimate(40, ODASensitivity.eIFBandwidth.bw1000, ODAResolution.eTracePointsSweptMode.tp801) > Base)
-        Assert.Equal(137.554955, InstrumentServer.GetEstimatedMeasurementTimeInSeconds(1000, 10, 100), 6)
+        Assert.Equal(141.56141, InstrumentServer.GetEstimatedMeasurementTimeInSeconds(1000, 10, 100), 6)
     End Sub
 
 End Class
