@@ -60,6 +60,7 @@ Namespace Global.Agilent.RALVITRA.Ag86038x.InstrumentObjects
         Public LengthMode As eLengthMode = eLengthMode.AutomaticMode
         Public IndexOfRefraction As Double = 1.4682     'single-mode fibre at 1550 nm
         Public SpecifiedLengthPort1 As Double = 0       'm
+        Public SpecifiedLengthPort2 As Double = 0       'm
     End Class
 
     <Serializable()> Public Class ODASettings

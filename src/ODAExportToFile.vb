@@ -627,7 +627,7 @@ Public Class ODAExportToFile
 					sData = "Index Of Refraction (n = ):" & COLUMN_DELIMETER + theSettings.Length.IndexOfRefraction.ToString
 					aExportResultsList.Add(sData)
 				Case InstrumentObjects.ODALength.eLengthMode.ManualMode
-					sData = "Specified Length:" & COLUMN_DELIMETER + theSettings.Length.SpecifiedLengthPort1.ToString + COLUMN_DELIMETER + "(meters)"
+					sData = "Specified Length:" & COLUMN_DELIMETER + IIf(thePort.Name = "Port 2", theSettings.Length.SpecifiedLengthPort2, theSettings.Length.SpecifiedLengthPort1).ToString + COLUMN_DELIMETER + "(meters)"
 					aExportResultsList.Add(sData)
 			End Select
 
@@ -680,7 +680,7 @@ Public Class ODAExportToFile
 					sData = "Index Of Refraction (n = ):" & COLUMN_DELIMETER + theSettings.MeasSettingsCopy.Length.IndexOfRefraction.ToString
 					aExportResultsList.Add(sData)
 				Case InstrumentObjects.ODALength.eLengthMode.ManualMode
-					sData = "Specified Length:" & COLUMN_DELIMETER + theSettings.MeasSettingsCopy.Length.SpecifiedLengthPort1.ToString + COLUMN_DELIMETER + "(meters)"
+					sData = "Specified Length:" & COLUMN_DELIMETER + IIf(thePort.Name = "Port 2", theSettings.MeasSettingsCopy.Length.SpecifiedLengthPort2, theSettings.MeasSettingsCopy.Length.SpecifiedLengthPort1).ToString + COLUMN_DELIMETER + "(meters)"
 					aExportResultsList.Add(sData)
 			End Select
 

@@ -72,6 +72,12 @@ Public Class FileTests
             Assert.Contains(Expected, Lines)
         Next
         Assert.Contains(Lines, Function(l) l.StartsWith(String.Join(",", 1530, 10, 1530.05, 5, 1530.1, 50)))
+
+        Server.MeasState.MeasurementObj.Settings.Length.LengthMode = ODALength.eLengthMode.ManualMode
+        Server.MeasState.MeasurementObj.Settings.Length.SpecifiedLengthPort2 = 20
+        Server.SystemUtility.ExportCSV(CsvFile, True, True, False, False, 1)
+        Lines = File.ReadAllLines(CsvFile)
+        Assert.Equal("Specified Length:,20,(meters)", Lines(Array.IndexOf(Lines, "Measurement Length Data - Port 2") + 3))
     End Sub
 
     <Fact>
