@@ -291,10 +291,13 @@ Public Class ODAEnvironmentalExportToFile
             ' StreamWriter writes UTF-8 by default, and closing it also closes fs.
             Dim sw As New StreamWriter(fs)
             ' * Write the contents to file
-            For Each sLine In aExportList
-                sw.WriteLine(sLine)
-            Next
-            sw.Close()
+            Try
+                For Each sLine In aExportList
+                    sw.WriteLine(sLine)
+                Next
+            Finally
+                sw.Close()
+            End Try
             fs.Close()
         Catch err As Exception
             ' Carriage returns and line feeds are removed so the message passed up is a single
@@ -899,7 +902,7 @@ Public Class ODAEnvironmentalExportToFile
         ' 0.
         Dim idx As Integer
         Dim avg As Double = 0
-        Dim sum As Single = 0
+        Dim sum As Double = 0
 
         If Arr.GetLength(0) <= 0 Then
             Return 0
@@ -925,9 +928,9 @@ Public Class ODAEnvironmentalExportToFile
         ' Population standard deviation, dividing by N rather than N - 1. For {1, 2, 3, 6} the
         ' mean is 3, the squared deviations 4, 1, 0 and 9 sum to 14, 14 / 4 = 3.5, and the square
         ' root is about 1.87.
-        Dim avg As Single
+        Dim avg As Double
         Dim idx As Integer
-        Dim sum As Single
+        Dim sum As Double
         Dim stdev As Double
 
         If Arr.GetLength(0) <= 0 Then

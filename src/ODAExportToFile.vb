@@ -216,7 +216,7 @@ Public Class ODAExportToFile
 			aExportList.Add("")
 		Next i
 
-		WriteToFile(sNameFile, aExportList)
+		WriteToFile(sNameFile, aExportList, True)
 
 	End Sub
 
@@ -338,7 +338,7 @@ Public Class ODAExportToFile
 		Return False
 	End Function
 
-	Private Sub WriteToFile(ByVal sNameFile As String, ByRef aExportList As ArrayList)
+	Private Sub WriteToFile(ByVal sNameFile As String, ByRef aExportList As ArrayList, Optional ByVal bReplace As Boolean = False)
 		Try
 
 			' Create memory stream so we can tell how big the file is before actually writing to disk.
@@ -366,9 +366,9 @@ Public Class ODAExportToFile
 
 			If (hasSpace) Then
 				' While collecting after each measurement, records accumulate in one file;
-				' otherwise the file is replaced. FileShare.None in the Create case blocks
-				' other opens until Close.
-				If (mCollectAfterMeasurement) Then
+				' otherwise, and always for bReplace, the file is replaced. FileShare.None in
+				' the Create case blocks other opens until Close.
+				If (mCollectAfterMeasurement And Not bReplace) Then
 					' Create a file stream for this exported array of strings and write it to disk.
 					ufsFile = New FileStream(sNameFile, FileMode.Append)
 					' Reset after the free-space check passes and the file is opened, so a
@@ -379,9 +379,13 @@ Public Class ODAExportToFile
 				End If
 
 				' WriteTo copies the whole buffer regardless of the stream's Position.
-				umsFile.WriteTo(ufsFile)
+				Try
+					umsFile.WriteTo(ufsFile)
 
-				ufsFile.Flush()
+					ufsFile.Flush()
+				Finally
+					ufsFile.Close()
+				End Try
 
 				' Clean up files
 				swFile.Close()

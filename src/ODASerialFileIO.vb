@@ -73,9 +73,13 @@ Public Class ODASerialFileIO
             Console.WriteLine("Proceed with save")
 
             Dim oFileStream As New System.IO.FileStream(FileName, System.IO.FileMode.Create)
-            oMemoryStream.WriteTo(oFileStream)
+            Try
+                oMemoryStream.WriteTo(oFileStream)
 
-            oFileStream.Flush()
+                oFileStream.Flush()
+            Finally
+                oFileStream.Close()
+            End Try
             oMemoryStream.Close()
             oFileStream.Close()
 
