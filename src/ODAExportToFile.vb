@@ -384,13 +384,11 @@ Public Class ODAExportToFile
 
 					ufsFile.Flush()
 				Finally
+					' Clean up files
+					swFile.Close()
+					umsFile.Close()
 					ufsFile.Close()
 				End Try
-
-				' Clean up files
-				swFile.Close()
-				umsFile.Close()
-				ufsFile.Close()
 			Else
 				' Thrown inside the Try, so the Catch below rewraps it with the same message.
 				Throw New ApplicationException("Insufficient Disk Space")

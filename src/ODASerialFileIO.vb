@@ -78,10 +78,9 @@ Public Class ODASerialFileIO
 
                 oFileStream.Flush()
             Finally
+                oMemoryStream.Close()
                 oFileStream.Close()
             End Try
-            oMemoryStream.Close()
-            oFileStream.Close()
 
         Else
 
