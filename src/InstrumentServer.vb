@@ -292,11 +292,11 @@ Imports Agilent.RALVITRA.Ag86038x.Engine
             Dim i As Integer
             Select Case ODAPort
                 Case eODAPort.Port1
-                    ' Port results must be ODABasePort or CType throws. Any error in this method
-                    ' is reported as a status event rather than passed to the caller.
-                    dGD = CType(Me.MeasState.MeasurementObj.Results.Port1, ODABasePort).GD.RawData
+                    ' Any error in this method is reported as a status event rather than passed
+                    ' to the caller.
+                    dGD = Me.MeasState.MeasurementObj.Results.Port1.GD.RawData
                 Case eODAPort.Port2
-                    dGD = CType(Me.MeasState.MeasurementObj.Results.Port2, ODABasePort).GD.RawData
+                    dGD = Me.MeasState.MeasurementObj.Results.Port2.GD.RawData
                 Case Else
                     Throw New ApplicationException("Invalid Port Specified")
             End Select
@@ -413,10 +413,10 @@ Imports Agilent.RALVITRA.Ag86038x.Engine
                 OutputConflictReasons &= "TLS Power Level mismatch" & vbCrLf
 
         'Regardless of whether Normalization within custom calibration range is checked on or off, the Custom Calibration range needs to be calculated for all cases.
-        Dim CustomStartWavelength As Double = CType(NormMeasSettings.Results, ODABaseResults).XStart
-        Dim CustomStopWavelength As Double = CType(NormMeasSettings.Results, ODABaseResults).XStop
-        Dim CustomIncrementStepped As Double = CType(NormMeasSettings.Results, ODABaseResults).XIncrement
-        Dim CustomTPMode As ODAResolution.eTracePointsSweptMode = CType(NormMeasSettings.Results, ODABaseResults).TracePointsSweptMode
+        Dim CustomStartWavelength As Double = NormMeasSettings.Results.XStart
+        Dim CustomStopWavelength As Double = NormMeasSettings.Results.XStop
+        Dim CustomIncrementStepped As Double = NormMeasSettings.Results.XIncrement
+        Dim CustomTPMode As ODAResolution.eTracePointsSweptMode = NormMeasSettings.Results.TracePointsSweptMode
         Dim ChosenStartWavelength As Double
         Dim ChosenStopWavelength As Double
         Dim ChosenIncrementStepped As Double

@@ -871,7 +871,7 @@ Public Class ODAEnvironmentalExportToFile
             ' the last element is the maximum and the first is the minimum. Double comparison puts
             ' NaN before every number, so a NaN anywhere becomes the minimum.
             Array.Copy(measObj.RawData, valueCopy, measObj.RawData.GetLength(0))
-            Array.Sort(CType(valueCopy, Array))
+            Array.Sort(valueCopy)
             max = valueCopy.GetValue(valueCopy.GetUpperBound(0))
             min = valueCopy.GetValue(valueCopy.GetLowerBound(0))
 

@@ -259,7 +259,7 @@ Public Class ODAExportToFile
 
 				' Get the X-axis start and step sizes
 				'
-				Dim dStart As Double = CType(orefIS.MeasState.MeasurementObj.Results, InstrumentObjects.ODABaseResults).XStart
+				Dim dStart As Double = orefIS.MeasState.MeasurementObj.Results.XStart
 				Dim dStep As Double = CType(GetMeasXIncrement(), Double)
 
 				' Measurement Port 1
@@ -288,7 +288,7 @@ Public Class ODAExportToFile
 
 					' Get the X-axis start and step sizes
 					'
-					Dim dStart As Double = CType(orefIS.NormState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).XStart
+					Dim dStart As Double = orefIS.NormState.NormalizationObj.Results.XStart
 					Dim dStep As Double = CType(GetNormXIncrement(), Double)
 
 					' Normaliation Port 1
@@ -429,29 +429,29 @@ Public Class ODAExportToFile
 			If Not IsNothing(theState.MeasurementObj.Settings) Then
 				Dim theState_Meas_Settings As InstrumentObjects.ODASettings = theState.MeasurementObj.Settings
 
-				aExportStateList.Add("Dispersion Measurement Type:" & COLUMN_DELIMETER + GetDispersionMode(CType(theState.MeasurementObj.Results, InstrumentObjects.ODABaseResults).DispersionMode))
-				aExportStateList.Add("Start X-Axis:" & COLUMN_DELIMETER + CType(theState.MeasurementObj.Results, InstrumentObjects.ODABaseResults).XStart.ToString + COLUMN_DELIMETER + "nm")
+				aExportStateList.Add("Dispersion Measurement Type:" & COLUMN_DELIMETER + GetDispersionMode(theState.MeasurementObj.Results.DispersionMode))
+				aExportStateList.Add("Start X-Axis:" & COLUMN_DELIMETER + theState.MeasurementObj.Results.XStart.ToString + COLUMN_DELIMETER + "nm")
 
-				aExportStateList.Add("Stop X-Axis:" & COLUMN_DELIMETER + CType(theState.MeasurementObj.Results, InstrumentObjects.ODABaseResults).XStop.ToString + COLUMN_DELIMETER + "nm")
+				aExportStateList.Add("Stop X-Axis:" & COLUMN_DELIMETER + theState.MeasurementObj.Results.XStop.ToString + COLUMN_DELIMETER + "nm")
 
 				' Swept mode reports a point count; stepped modes report a step and samples
 				' per step instead.
-				If CType(theState.MeasurementObj.Results, InstrumentObjects.ODABaseResults).DispersionMode = InstrumentObjects.ODACommon.eDispersionMode.GDCDSwept Then
-					aExportStateList.Add("Trace Points:" & COLUMN_DELIMETER & CInt(CType(theState.MeasurementObj.Results, InstrumentObjects.ODABaseResults).TracePointsSweptMode).ToString)
+				If theState.MeasurementObj.Results.DispersionMode = InstrumentObjects.ODACommon.eDispersionMode.GDCDSwept Then
+					aExportStateList.Add("Trace Points:" & COLUMN_DELIMETER & CInt(theState.MeasurementObj.Results.TracePointsSweptMode).ToString)
 				Else
 					aExportStateList.Add("Step X-Axis:" & COLUMN_DELIMETER + GetMeasXIncrement().ToString + COLUMN_DELIMETER + "nm")
 					aExportStateList.Add("Samples Per WL (Step):" & COLUMN_DELIMETER & theState_Meas_Settings.Sensitivity.SamplesPerWavelengthStep.ToString)
 				End If
 
 				' Export RF Mod Frequency
-				If CType(theState.MeasurementObj.Results, InstrumentObjects.ODABaseResults).RFModulationFrequency = -1 Then
+				If theState.MeasurementObj.Results.RFModulationFrequency = -1 Then
 					aExportStateList.Add("Mod Frequency:" & COLUMN_DELIMETER + "Auto" & COLUMN_DELIMETER)
 				Else
-					aExportStateList.Add("Mod Frequency:" & COLUMN_DELIMETER + CType(theState.MeasurementObj.Results, InstrumentObjects.ODABaseResults).RFModulationFrequency.ToString + COLUMN_DELIMETER + "Hz")
+					aExportStateList.Add("Mod Frequency:" & COLUMN_DELIMETER + theState.MeasurementObj.Results.RFModulationFrequency.ToString + COLUMN_DELIMETER + "Hz")
 				End If
 
-				aExportStateList.Add("IF Bandwidth:" & COLUMN_DELIMETER + CInt(CType(theState.MeasurementObj.Results, InstrumentObjects.ODABaseResults).IFBandwidth).ToString + COLUMN_DELIMETER + "Hz")
-				aExportStateList.Add("TLS Power Level: " & COLUMN_DELIMETER & CType(theState.MeasurementObj.Results, InstrumentObjects.ODABaseResults).TLSHighPower.ToString + COLUMN_DELIMETER + "dBm")
+				aExportStateList.Add("IF Bandwidth:" & COLUMN_DELIMETER + CInt(theState.MeasurementObj.Results.IFBandwidth).ToString + COLUMN_DELIMETER + "Hz")
+				aExportStateList.Add("TLS Power Level: " & COLUMN_DELIMETER & theState.MeasurementObj.Results.TLSHighPower.ToString + COLUMN_DELIMETER + "dBm")
 
 				theState_Meas_Settings = Nothing
 			End If
@@ -497,26 +497,26 @@ Public Class ODAExportToFile
 
 					' Written with the enum's ToString rather than GetDispersionMode, so the
 					' text differs from the measurement section.
-					aExportStateList.Add("Dispersion Measurement Type:" & COLUMN_DELIMETER + CType(theState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).DispersionMode.ToString)
-					aExportStateList.Add("Start X-Axis:" & COLUMN_DELIMETER + CType(theState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).XStart.ToString + COLUMN_DELIMETER + "nm")
-					aExportStateList.Add("Stop X-Axis:" & COLUMN_DELIMETER + CType(theState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).XStop.ToString + COLUMN_DELIMETER + "nm")
+					aExportStateList.Add("Dispersion Measurement Type:" & COLUMN_DELIMETER + theState.NormalizationObj.Results.DispersionMode.ToString)
+					aExportStateList.Add("Start X-Axis:" & COLUMN_DELIMETER + theState.NormalizationObj.Results.XStart.ToString + COLUMN_DELIMETER + "nm")
+					aExportStateList.Add("Stop X-Axis:" & COLUMN_DELIMETER + theState.NormalizationObj.Results.XStop.ToString + COLUMN_DELIMETER + "nm")
 
 
-					If CType(theState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).DispersionMode = InstrumentObjects.ODACommon.eDispersionMode.GDCDSwept Then
-						aExportStateList.Add("Trace Points: " & COLUMN_DELIMETER & CInt(CType(theState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).TracePointsSweptMode).ToString)
+					If theState.NormalizationObj.Results.DispersionMode = InstrumentObjects.ODACommon.eDispersionMode.GDCDSwept Then
+						aExportStateList.Add("Trace Points: " & COLUMN_DELIMETER & CInt(theState.NormalizationObj.Results.TracePointsSweptMode).ToString)
 					Else
 						aExportStateList.Add("Step X-Axis:" & COLUMN_DELIMETER + GetNormXIncrement().ToString + COLUMN_DELIMETER + "nm")
-						aExportStateList.Add("Samples Per WL (Step): " & COLUMN_DELIMETER & CType(theState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).SamplesPerWavelengthStep.ToString)
+						aExportStateList.Add("Samples Per WL (Step): " & COLUMN_DELIMETER & theState.NormalizationObj.Results.SamplesPerWavelengthStep.ToString)
 					End If
 
 					' Export RF Mod Frequency
-					If CType(theState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).RFModulationFrequency = -1 Then
+					If theState.NormalizationObj.Results.RFModulationFrequency = -1 Then
 						aExportStateList.Add("Mod Frequency:" & COLUMN_DELIMETER + "Auto" & COLUMN_DELIMETER)
 					Else
-						aExportStateList.Add("Mod Frequency:" & COLUMN_DELIMETER + CType(theState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).RFModulationFrequency.ToString & COLUMN_DELIMETER + "Hz")
+						aExportStateList.Add("Mod Frequency:" & COLUMN_DELIMETER + theState.NormalizationObj.Results.RFModulationFrequency.ToString & COLUMN_DELIMETER + "Hz")
 					End If
-					aExportStateList.Add("IF Bandwidth:" & COLUMN_DELIMETER + CInt(CType(theState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).IFBandwidth).ToString + COLUMN_DELIMETER + "Hz")
-					aExportStateList.Add("TLS Power Level:" & COLUMN_DELIMETER + CType(theState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).TLSHighPower.ToString + COLUMN_DELIMETER + "dBm")
+					aExportStateList.Add("IF Bandwidth:" & COLUMN_DELIMETER + CInt(theState.NormalizationObj.Results.IFBandwidth).ToString + COLUMN_DELIMETER + "Hz")
+					aExportStateList.Add("TLS Power Level:" & COLUMN_DELIMETER + theState.NormalizationObj.Results.TLSHighPower.ToString + COLUMN_DELIMETER + "dBm")
 					normState_Settings = Nothing
 				End If
 				' The modulator bias line does not depend on MeasSettingsCopy and is written
@@ -539,7 +539,7 @@ Public Class ODAExportToFile
 
 			aExportResultsList.Add("")
 			aExportResultsList.Add("========================================")
-			aExportResultsList.Add(sTitlePrefix & " - " & (CType(thePort, InstrumentObjects.ODABasePort)).Name)
+			aExportResultsList.Add(sTitlePrefix & " - " & thePort.Name)
 			aExportResultsList.Add("========================================")
 
 			Dim sCurRowResults As String = ""
@@ -548,20 +548,20 @@ Public Class ODAExportToFile
 			Dim dataGainPtCtr As Integer = 0
 			Dim dataMaxPtCtr As Integer = 0
 
-			If Not IsNothing(CType(thePort, InstrumentObjects.ODABasePort).GD.RawData) Then
-				If CType(thePort, InstrumentObjects.ODABasePort).GD.RawData.Length > 0 Then
-					If Not Double.IsNaN(CType(thePort, InstrumentObjects.ODABasePort).GD.RawData(0)) Then
-						sTitleResults = sTitleResults + CType(thePort, InstrumentObjects.ODABasePort).GD.Name + " (ps)" + COLUMN_DELIMETER
-						dataMaxPtCtr = CType(thePort, InstrumentObjects.ODABasePort).GD.RawData.GetUpperBound(0)
+			If Not IsNothing(thePort.GD.RawData) Then
+				If thePort.GD.RawData.Length > 0 Then
+					If Not Double.IsNaN(thePort.GD.RawData(0)) Then
+						sTitleResults = sTitleResults + thePort.GD.Name + " (ps)" + COLUMN_DELIMETER
+						dataMaxPtCtr = thePort.GD.RawData.GetUpperBound(0)
 					End If
 				End If
 			End If
 
-			If Not IsNothing(CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData) Then
-				If CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData.Length > 0 Then
-					If Not Double.IsNaN(CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData(0)) Then
+			If Not IsNothing(thePort.Gain.RawData) Then
+				If thePort.Gain.RawData.Length > 0 Then
+					If Not Double.IsNaN(thePort.Gain.RawData(0)) Then
 						sTitleResults = sTitleResults + "Gain/Loss (dB)" + COLUMN_DELIMETER
-						dataGainPtCtr = CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData.GetUpperBound(0)
+						dataGainPtCtr = thePort.Gain.RawData.GetUpperBound(0)
 					End If
 				End If
 			End If
@@ -573,21 +573,21 @@ Public Class ODAExportToFile
 				Dim dXPos As Double
 				' Rows follow Gain's upper bound, so Gain.RawData must be non-null whenever a
 				' header was written, and a longer GD series is cut to Gain's length.
-				For rowCtr = 0 To (CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData.GetUpperBound(0))
+				For rowCtr = 0 To (thePort.Gain.RawData.GetUpperBound(0))
 					sCurRowResults = ""
 					If (dataMaxPtCtr > 0) Then
 						' A shorter GD series leaves an empty cell, but the delimiter is still
 						' added so later columns stay aligned. A one-element series passes the
 						' header check yet adds no cells, since its upper bound is 0.
 						If (rowCtr <= dataMaxPtCtr) Then
-							sCurRowResults = sCurRowResults + CType(thePort, InstrumentObjects.ODABasePort).GD.RawData(rowCtr).ToString
+							sCurRowResults = sCurRowResults + thePort.GD.RawData(rowCtr).ToString
 						End If
 						sCurRowResults = sCurRowResults + COLUMN_DELIMETER
 					End If
 
 					If (dataGainPtCtr > 0) Then
 						If (rowCtr <= dataGainPtCtr) Then
-							sCurRowResults = sCurRowResults + CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData(rowCtr).ToString
+							sCurRowResults = sCurRowResults + thePort.Gain.RawData(rowCtr).ToString
 						End If
 						sCurRowResults = sCurRowResults + COLUMN_DELIMETER
 					End If
@@ -615,7 +615,7 @@ Public Class ODAExportToFile
 			Dim sData As String = ""
 			aExportResultsList.Add("")
 			aExportResultsList.Add("========================================")
-			aExportResultsList.Add(sTitlePrefix & " - " & (CType(thePort, InstrumentObjects.ODABasePort)).Name)
+			aExportResultsList.Add(sTitlePrefix & " - " & thePort.Name)
 			aExportResultsList.Add("========================================")
 
 			'Export Length Mode
@@ -624,7 +624,7 @@ Public Class ODAExportToFile
 			Select Case theSettings.Length.LengthMode
 				Case InstrumentObjects.ODALength.eLengthMode.AutomaticMode
 					' Length modes other than these two write only the mode line.
-					sData = "Measured Length:" & COLUMN_DELIMETER + CType(thePort, InstrumentObjects.ODABasePort).FiberLengthResults.ToString + COLUMN_DELIMETER + "(meters)"
+					sData = "Measured Length:" & COLUMN_DELIMETER + thePort.FiberLengthResults.ToString + COLUMN_DELIMETER + "(meters)"
 					aExportResultsList.Add(sData)
 					sData = "Index Of Refraction (n = ):" & COLUMN_DELIMETER + theSettings.Length.IndexOfRefraction.ToString
 					aExportResultsList.Add(sData)
@@ -669,7 +669,7 @@ Public Class ODAExportToFile
 			Dim sData As String = ""
 			aExportResultsList.Add("")
 			aExportResultsList.Add("========================================")
-			aExportResultsList.Add(sTitlePrefix & " - " & (CType(thePort, InstrumentObjects.ODABasePort)).Name)
+			aExportResultsList.Add(sTitlePrefix & " - " & thePort.Name)
 			aExportResultsList.Add("========================================")
 
 			'Export Length Mode
@@ -677,7 +677,7 @@ Public Class ODAExportToFile
 			aExportResultsList.Add(sData)
 			Select Case theSettings.MeasSettingsCopy.Length.LengthMode
 				Case InstrumentObjects.ODALength.eLengthMode.AutomaticMode
-					sData = "Measured Length:" & COLUMN_DELIMETER + CType(thePort, InstrumentObjects.ODABasePort).FiberLengthResults.ToString + COLUMN_DELIMETER + "(meters)"
+					sData = "Measured Length:" & COLUMN_DELIMETER + thePort.FiberLengthResults.ToString + COLUMN_DELIMETER + "(meters)"
 					aExportResultsList.Add(sData)
 					sData = "Index Of Refraction (n = ):" & COLUMN_DELIMETER + theSettings.MeasSettingsCopy.Length.IndexOfRefraction.ToString
 					aExportResultsList.Add(sData)
@@ -748,7 +748,7 @@ Public Class ODAExportToFile
 		Try
 			aExportResultsList.Add("")
 			aExportResultsList.Add("========================================")
-			aExportResultsList.Add(sTitlePrefix & " - " & (CType(thePort, InstrumentObjects.ODABasePort)).Name)
+			aExportResultsList.Add(sTitlePrefix & " - " & thePort.Name)
 			aExportResultsList.Add("========================================")
 
 			Dim sCurRowResults As String = ""
@@ -762,14 +762,14 @@ Public Class ODAExportToFile
 
 			sTitleResults = "X-Axis (nm)" + COLUMN_DELIMETER + sTitleResults
 
-			If IsRawDataValid(CType(thePort, InstrumentObjects.ODABasePort).GD.RawData) = bDataIsValid Then
-				sTitleResults = sTitleResults + CType(thePort, InstrumentObjects.ODABasePort).GD.Name + " (ps)" + COLUMN_DELIMETER
-				dataGDPtCtr = CType(thePort, InstrumentObjects.ODABasePort).GD.RawData.GetUpperBound(0)
+			If IsRawDataValid(thePort.GD.RawData) = bDataIsValid Then
+				sTitleResults = sTitleResults + thePort.GD.Name + " (ps)" + COLUMN_DELIMETER
+				dataGDPtCtr = thePort.GD.RawData.GetUpperBound(0)
 			End If
 
-			If IsRawDataValid(CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData) = bDataIsValid Then
+			If IsRawDataValid(thePort.Gain.RawData) = bDataIsValid Then
 				sTitleResults = sTitleResults + "Gain/Loss (dB)" + COLUMN_DELIMETER
-				dataGainPtCtr = CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData.GetUpperBound(0)
+				dataGainPtCtr = thePort.Gain.RawData.GetUpperBound(0)
 			End If
 
 			If IsRawDataValid(thePort.PMD.RawData) = bDataIsValid Then
@@ -796,8 +796,8 @@ Public Class ODAExportToFile
 			End If
 
 			If IsRawDataValid(thePort.CD.RawData) = bDataIsValid Or _
-			IsRawDataValid(CType(thePort, InstrumentObjects.ODABasePort).GD.RawData) = bDataIsValid Or _
-			IsRawDataValid(CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData) = bDataIsValid Or _
+			IsRawDataValid(thePort.GD.RawData) = bDataIsValid Or _
+			IsRawDataValid(thePort.Gain.RawData) = bDataIsValid Or _
 			IsRawDataValid(thePort.PMD.RawData) = bDataIsValid Or _
 			IsRawDataValid(thePort.PDL.RawData) = bDataIsValid Then
 
@@ -805,18 +805,18 @@ Public Class ODAExportToFile
 
 				' Rows follow Gain's upper bound, so Gain.RawData must be non-null whenever
 				' this block runs, even when only another series is valid.
-				For rowCtr = 0 To (CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData.GetUpperBound(0))
+				For rowCtr = 0 To (thePort.Gain.RawData.GetUpperBound(0))
 					sCurRowResults = ""
 					If (dataGDPtCtr > 0) Then
 						If (rowCtr <= dataGDPtCtr) Then
-							sCurRowResults = sCurRowResults + CType(thePort, InstrumentObjects.ODABasePort).GD.RawData(rowCtr).ToString
+							sCurRowResults = sCurRowResults + thePort.GD.RawData(rowCtr).ToString
 						End If
 						sCurRowResults = sCurRowResults + COLUMN_DELIMETER
 					End If
 
 					If (dataGainPtCtr > 0) Then
 						If (rowCtr <= dataGainPtCtr) Then
-							sCurRowResults = sCurRowResults + CType(thePort, InstrumentObjects.ODABasePort).Gain.RawData(rowCtr).ToString
+							sCurRowResults = sCurRowResults + thePort.Gain.RawData(rowCtr).ToString
 						End If
 						sCurRowResults = sCurRowResults + COLUMN_DELIMETER
 					End If
@@ -840,7 +840,7 @@ Public Class ODAExportToFile
 					If (dataCDPtCtr > 0) Then
 						Dim dXPos As Double
 						If (rowCtr <= dataCDPtCtr) Then
-							dXPos = CDbl(xAxisStart + (stepSize * rowCtr) + (stepSize / 2))
+							dXPos = xAxisStart + (stepSize * rowCtr) + (stepSize / 2)
 							sCurRowResults = sCurRowResults + dXPos.ToString
 							sCurRowResults = sCurRowResults + COLUMN_DELIMETER + thePort.CD.RawData(rowCtr).ToString
 						End If
@@ -853,7 +853,7 @@ Public Class ODAExportToFile
 							sCurRowResults = sCurRowResults.Remove(sCurRowResults.Length - 1, 1)
 						End If
 						Dim dXPos As Double
-						dXPos = CDbl(xAxisStart + (stepSize * rowCtr))
+						dXPos = xAxisStart + (stepSize * rowCtr)
 						sCurRowResults = dXPos.ToString + COLUMN_DELIMETER + sCurRowResults
 						aExportResultsList.Add(sCurRowResults)
 					End If
@@ -895,13 +895,13 @@ Public Class ODAExportToFile
 
 		Select Case CurveFitDataType
 			Case enumCurveFitDataType.MeasurementType
-				aExportResultsList.Add("Measurement Type:" & COLUMN_DELIMETER & CType(theGraphData.Graph(graphCtr).Trace(traceCtr).MeasurementType, Agilent.RALVITRA.Ag86038x.InstrumentObjects.ODACommon.eMeasurementType).ToString)
+				aExportResultsList.Add("Measurement Type:" & COLUMN_DELIMETER & theGraphData.Graph(graphCtr).Trace(traceCtr).MeasurementType.ToString)
 			Case enumCurveFitDataType.Algorithm
 				aExportResultsList.Add("Algorithm Type:" & COLUMN_DELIMETER & theGraphData.Graph(graphCtr).Trace(traceCtr).AlgorithmType.ToString)
 			Case enumCurveFitDataType.AlgorithmTitle
 				aExportResultsList.Add("Algorithm:" & COLUMN_DELIMETER & theGraphData.Graph(graphCtr).Trace(traceCtr).AlgorithmName.ToString)
 			Case enumCurveFitDataType.PortNum
-				aExportResultsList.Add("Port Number:" & COLUMN_DELIMETER & CType(theGraphData.Graph(graphCtr).Trace(traceCtr).Port, Agilent.RALVITRA.Ag86038x.InstrumentObjects.ODACommon.ePortNumber).ToString)
+				aExportResultsList.Add("Port Number:" & COLUMN_DELIMETER & theGraphData.Graph(graphCtr).Trace(traceCtr).Port.ToString)
 			Case enumCurveFitDataType.SmoothParameter
 				If theGraphData.Graph(graphCtr).Trace(traceCtr).SmoothParameterName.Length = 0 Then
 					Exit Sub
@@ -1088,9 +1088,9 @@ Public Class ODAExportToFile
 									' CD traces are placed half a step to the right, the same
 									' position used for CD derived from GD below. For example,
 									' start 1530, step 0.1 and row 2 give 1530.25.
-									dXPos = CDbl(xAxisStart + (stepSize * rowCtr) + (stepSize / 2))
+									dXPos = xAxisStart + (stepSize * rowCtr) + (stepSize / 2)
 								Else
-									dXPos = CDbl(xAxisStart + (stepSize * rowCtr))
+									dXPos = xAxisStart + (stepSize * rowCtr)
 								End If
 
 								sCurColumnResults = sCurColumnResults & dXPos.ToString & COLUMN_DELIMETER
@@ -1103,7 +1103,7 @@ Public Class ODAExportToFile
 										Dim dCDSlope As Double = 0
 										Dim dNextCD As Double = 0
 										Dim dCurCD As Double = 0
-										dXPos = CDbl(xAxisStart + (stepSize * rowCtr) + (stepSize / 2))
+										dXPos = xAxisStart + (stepSize * rowCtr) + (stepSize / 2)
 										sCurColumnResults = sCurColumnResults & dXPos.ToString & COLUMN_DELIMETER
 
 										dCDSlope = CalculateCDFromGD(theGraphData, graphCtr, traceCtr, rowCtr, stepSize)
@@ -1128,8 +1128,8 @@ Public Class ODAExportToFile
 										' step 0.1 and row 4 give 1530.5. A stepSize of 0
 										' makes the Double division yield Infinity or NaN
 										' rather than throw.
-										dXPos = CDbl(xAxisStart + (stepSize * rowCtr) + stepSize)
-										Dim dNextXPos As Double = CDbl(xAxisStart + (stepSize * (rowCtr + 1)) + stepSize)
+										dXPos = xAxisStart + (stepSize * rowCtr) + stepSize
+										Dim dNextXPos As Double = xAxisStart + (stepSize * (rowCtr + 1)) + stepSize
 										If theGraphData.Graph(graphCtr).Trace(traceCtr).MeasurementType = InstrumentObjects.ODACommon.eMeasurementType.GD Then
 											dNextCD = CalculateCDFromGD(theGraphData, graphCtr, traceCtr, rowCtr + 1, stepSize)
 											dCurCD = CalculateCDFromGD(theGraphData, graphCtr, traceCtr, rowCtr, stepSize)
@@ -1188,21 +1188,21 @@ Public Class ODAExportToFile
 
 	Public Function GetMeasXIncrement()
 		Dim m As InstrumentObjects.ODAMeasure = orefIS.MeasState.MeasurementObj
-		If CType(m.Results, InstrumentObjects.ODABaseResults).DispersionMode = InstrumentObjects.ODACommon.eDispersionMode.GDCDSwept Then
+		If m.Results.DispersionMode = InstrumentObjects.ODACommon.eDispersionMode.GDCDSwept Then
 			Dim dStepSize As Double
 			Dim dTracePoints As Double
-			If CType(m.Results, InstrumentObjects.ODABaseResults).TracePointsSweptMode = InstrumentObjects.ODAResolution.eTracePointsSweptMode.tp0 Then
+			If m.Results.TracePointsSweptMode = InstrumentObjects.ODAResolution.eTracePointsSweptMode.tp0 Then
 				Return 0
 			End If
 			' In swept mode the numeric value of TracePointsSweptMode is used as the point
 			' count, and the span is split into count - 1 intervals. For example, 1530 to 1570
 			' nm with a value of 401 gives 0.1 nm. The tp0 case returns 0, so every row is
 			' placed at XStart. The return is untyped, so callers convert it.
-			dTracePoints = CType(m.Results, InstrumentObjects.ODABaseResults).TracePointsSweptMode - 1
-			dStepSize = (CType(m.Results, InstrumentObjects.ODABaseResults).XStop - CType(m.Results, InstrumentObjects.ODABaseResults).XStart) / dTracePoints
+			dTracePoints = m.Results.TracePointsSweptMode - 1
+			dStepSize = (m.Results.XStop - m.Results.XStart) / dTracePoints
 			Return dStepSize
 		Else
-			Return CType(m.Results, InstrumentObjects.ODABaseResults).XIncrement
+			Return m.Results.XIncrement
 		End If
 	End Function
 
@@ -1210,17 +1210,17 @@ Public Class ODAExportToFile
 		Dim dStepSize As Double
 		Dim dTracePoints As Double
 		Dim n As InstrumentObjects.ODANormal = orefIS.NormState.NormalizationObj
-		If CType(orefIS.NormState.NormalizationObj.Results, InstrumentObjects.ODABaseResults).DispersionMode = InstrumentObjects.ODACommon.eDispersionMode.GDCDSwept Then
-			If CType(n.Results, InstrumentObjects.ODABaseResults).TracePointsSweptMode = InstrumentObjects.ODAResolution.eTracePointsSweptMode.tp0 Then
+		If orefIS.NormState.NormalizationObj.Results.DispersionMode = InstrumentObjects.ODACommon.eDispersionMode.GDCDSwept Then
+			If n.Results.TracePointsSweptMode = InstrumentObjects.ODAResolution.eTracePointsSweptMode.tp0 Then
 				Return 0
 			End If
 			' Same rule as GetMeasXIncrement, applied to the normalization results. This needs
 			' orefIS.NormState to be non-null.
-			dTracePoints = CType(n.Results, InstrumentObjects.ODABaseResults).TracePointsSweptMode - 1
-			dStepSize = (CType(n.Results, InstrumentObjects.ODABaseResults).XStop - CType(n.Results, InstrumentObjects.ODABaseResults).XStart) / dTracePoints
+			dTracePoints = n.Results.TracePointsSweptMode - 1
+			dStepSize = (n.Results.XStop - n.Results.XStart) / dTracePoints
 			Return dStepSize
 		Else
-			Return CType(n.Results, InstrumentObjects.ODABaseResults).XIncrement
+			Return n.Results.XIncrement
 		End If
 	End Function
 

@@ -106,7 +106,7 @@ End Class
 			Dim currentDiskSpace As New System.Management.ManagementObject("Win32_LogicalDisk.DeviceID=""" + DriveLetter + ":" + """")
 			Dim iFreeSpace As ULong = currentDiskSpace.Properties("FreeSpace").Value
 			Dim iSize As ULong = currentDiskSpace.Properties("Size").Value
-			If CDbl(SpaceRequired) * dFactor > CLng(iFreeSpace.ToString) Then
+			If CDbl(SpaceRequired) * dFactor > iFreeSpace Then
 				Console.WriteLine("Insufficient space" & " - Disk:" & currentDiskSpace.Properties("VolumeName").Value & _
 								  " Size: " & iSize.ToString & " Free: " & iFreeSpace.ToString & " Requested: " & SpaceRequired.ToString & " x 1.2 for size on disk growth")
 				Return False
