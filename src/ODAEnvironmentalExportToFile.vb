@@ -251,11 +251,10 @@ Public Class ODAEnvironmentalExportToFile
     Private Function FileExists(ByVal filename As String)
         ' Returns FileInfo.Exists, which is False for a missing file and also for a directory of
         ' that name.
-        Dim bExists As Boolean = True
         Dim fi As New IO.FileInfo(filename)
 
         ' * Return true or false
-        If fi.Exists = bExists Then
+        If fi.Exists Then
             Return True
         Else
             Return False
@@ -323,8 +322,7 @@ Public Class ODAEnvironmentalExportToFile
         ' header. X-axis values are read from Results, so Results must be set whenever Settings
         ' is.
         Try
-            Dim sScratchPortBuffer, sTitle As String
-            sScratchPortBuffer = ""
+            Dim sTitle As String
             sTitle = "MEAS State Settings"
             If Not IsNothing(theState.MeasurementObj.Settings) Then
                 With theState.MeasurementObj.Settings
@@ -378,8 +376,7 @@ Public Class ODAEnvironmentalExportToFile
         ' Values come from MeasSettingsCopy, the settings held with the normalization, not from
         ' the current measurement settings.
         Try
-            Dim sScratchPortBuffer, sTitle As String
-            sScratchPortBuffer = ""
+            Dim sTitle As String
             sTitle = "NORM STATE Settings "
             If Not IsNothing(theState.NormalizationObj.MeasSettingsCopy) Then
                 With theState.NormalizationObj.MeasSettingsCopy

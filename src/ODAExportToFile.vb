@@ -221,13 +221,12 @@ Public Class ODAExportToFile
 	End Sub
 
 	Public Sub ExportToFile(Optional ByRef sNameFile As String = "")
-		Dim bExportEnvironmentalData As Boolean = True
 		' Clear the list in preparation for a new batch of data.
 		'
 		System.Console.WriteLine("Thread Name = " & System.Threading.Thread.CurrentThread.Name)
 		' The environmental exporter takes over entirely; none of the standard sections are
 		' written on that path.
-		If mDoTraceWithEnvironmentalData = bExportEnvironmentalData Then
+		If mDoTraceWithEnvironmentalData Then
 			Me.mODAEnvironmentalExportToFile.ExportToFile(sNameFile)
 		Else
 			ExportToStandardFile(sNameFile)
@@ -235,14 +234,13 @@ Public Class ODAExportToFile
 	End Sub
 
 	Public Sub ExportToStandardFile(Optional ByRef sNameFile As String = "")
-		Dim bCollectAfterMeasurement As Boolean = True
 		Try
 			aExportList.Clear()
 			' Every call counts a sweep, but a file is written only when the counter reaches
 			' CollectionFrequency. With a frequency of 3, sweeps 3, 6 and 9 are
 			' written, because WriteToFile resets the counter to 0 after each append. The list
 			' has already been cleared when this returns.
-			If (mCollectAfterMeasurement = bCollectAfterMeasurement) Then
+			If (mCollectAfterMeasurement) Then
 				mCollectSweepCtr = mCollectSweepCtr + 1
 				If (mCollectSweepCtr < mCollectionFrequency) Then
 					Return
@@ -330,9 +328,8 @@ Public Class ODAExportToFile
 
 
 	Private Function FileExists(ByVal filename As String)
-		Dim bDoesExist As Boolean = True
 		Dim f As New FileInfo(filename)
-		If f.Exists = bDoesExist Then
+		If f.Exists Then
 			Return True
 		End If
 		Return False
@@ -482,17 +479,13 @@ Public Class ODAExportToFile
 	End Function
 
 	Private Sub FormatStateCSV(ByVal theState As NormalizationState, ByRef aExportStateList As ArrayList)
-		Dim bNoNormData As Boolean = True
 		Try
 			aExportStateList.Add("")
 			aExportStateList.Add("========================================")
 			aExportStateList.Add("Normalization State Settings")
 			aExportStateList.Add("========================================")
-			' bNoNormData is True, so the settings block runs when normalization data does
-			' exist.
-			If NormDataExists(theState) = bNoNormData Then
+			If NormDataExists(theState) Then
 				If Not IsNothing(theState.NormalizationObj.MeasSettingsCopy) Then
-					Dim normState_Settings As InstrumentObjects.ODASettings = theState.NormalizationObj.MeasSettingsCopy
 
 
 					' Written with the enum's ToString rather than GetDispersionMode, so the
@@ -517,7 +510,6 @@ Public Class ODAExportToFile
 					End If
 					aExportStateList.Add("IF Bandwidth:" & COLUMN_DELIMETER + CInt(theState.NormalizationObj.Results.IFBandwidth).ToString + COLUMN_DELIMETER + "Hz")
 					aExportStateList.Add("TLS Power Level:" & COLUMN_DELIMETER + theState.NormalizationObj.Results.TLSHighPower.ToString + COLUMN_DELIMETER + "dBm")
-					normState_Settings = Nothing
 				End If
 				' The modulator bias line does not depend on MeasSettingsCopy and is written
 				' whenever Results is set.
@@ -610,7 +602,6 @@ Public Class ODAExportToFile
 	End Sub
 
 	Private Sub FormatLengthMeasureCSV(ByVal thePort As InstrumentObjects.ODAMeasPort, ByVal theSettings As InstrumentObjects.ODASettings, ByVal sTitlePrefix As String, ByVal aExportResultsList As ArrayList)
-		Dim bDataIsValid As Boolean = True
 		Try
 			Dim sData As String = ""
 			aExportResultsList.Add("")
@@ -633,7 +624,7 @@ Public Class ODAExportToFile
 					aExportResultsList.Add(sData)
 			End Select
 
-			If IsRawDataValid(thePort.PMD.RawData) = bDataIsValid Then
+			If IsRawDataValid(thePort.PMD.RawData) Then
 				Dim dMeanDGD As Double = CalculateMeanDGD(thePort.PMD.RawData)
 				sData = "Mean DGD:" & COLUMN_DELIMETER + dMeanDGD.ToString + COLUMN_DELIMETER + "(ps)"
 				aExportResultsList.Add(sData)
@@ -744,7 +735,6 @@ Public Class ODAExportToFile
 	End Sub
 
 	Private Sub FormatPortCSV(ByVal thePort As InstrumentObjects.ODAMeasPort, ByVal xAxisStart As Double, ByVal stepSize As Double, ByVal sTitlePrefix As String, ByVal aExportResultsList As ArrayList)
-		Dim bDataIsValid As Boolean = True
 		Try
 			aExportResultsList.Add("")
 			aExportResultsList.Add("========================================")
@@ -762,22 +752,22 @@ Public Class ODAExportToFile
 
 			sTitleResults = "X-Axis (nm)" + COLUMN_DELIMETER + sTitleResults
 
-			If IsRawDataValid(thePort.GD.RawData) = bDataIsValid Then
+			If IsRawDataValid(thePort.GD.RawData) Then
 				sTitleResults = sTitleResults + thePort.GD.Name + " (ps)" + COLUMN_DELIMETER
 				dataGDPtCtr = thePort.GD.RawData.GetUpperBound(0)
 			End If
 
-			If IsRawDataValid(thePort.Gain.RawData) = bDataIsValid Then
+			If IsRawDataValid(thePort.Gain.RawData) Then
 				sTitleResults = sTitleResults + "Gain/Loss (dB)" + COLUMN_DELIMETER
 				dataGainPtCtr = thePort.Gain.RawData.GetUpperBound(0)
 			End If
 
-			If IsRawDataValid(thePort.PMD.RawData) = bDataIsValid Then
+			If IsRawDataValid(thePort.PMD.RawData) Then
 				sTitleResults = sTitleResults + "DGD (ps)" + COLUMN_DELIMETER
 				dataPMDPtCtr = thePort.PMD.RawData.GetUpperBound(0)
 			End If
 
-			If IsRawDataValid(thePort.PDL.RawData) = bDataIsValid Then
+			If IsRawDataValid(thePort.PDL.RawData) Then
 				sTitleResults = sTitleResults + thePort.PDL.Name + " (dB)" + COLUMN_DELIMETER
 				dataPDLPtCtr = thePort.PDL.RawData.GetUpperBound(0)
 			End If
@@ -795,11 +785,11 @@ Public Class ODAExportToFile
 				dataCDPtCtr = thePort.CD.RawData.GetUpperBound(0)
 			End If
 
-			If IsRawDataValid(thePort.CD.RawData) = bDataIsValid Or _
-			IsRawDataValid(thePort.GD.RawData) = bDataIsValid Or _
-			IsRawDataValid(thePort.Gain.RawData) = bDataIsValid Or _
-			IsRawDataValid(thePort.PMD.RawData) = bDataIsValid Or _
-			IsRawDataValid(thePort.PDL.RawData) = bDataIsValid Then
+			If IsRawDataValid(thePort.CD.RawData) Or _
+			IsRawDataValid(thePort.GD.RawData) Or _
+			IsRawDataValid(thePort.Gain.RawData) Or _
+			IsRawDataValid(thePort.PMD.RawData) Or _
+			IsRawDataValid(thePort.PDL.RawData) Then
 
 				aExportResultsList.Add(sTitleResults)
 
@@ -979,10 +969,9 @@ Public Class ODAExportToFile
 	''' prefixed and trimmed title.
 	''' </summary>
 	Private Sub AddToExportResults(ByVal xAxisTitle As String, ByRef sExportTitle As String, ByRef aExportResultsList As ArrayList)
-		Dim bRemoveDelimiter As Boolean = True
 		If sExportTitle.Length > 0 Then
 			sExportTitle = xAxisTitle + COLUMN_DELIMETER + sExportTitle
-			If sExportTitle.EndsWith(COLUMN_DELIMETER) = bRemoveDelimiter Then
+			If sExportTitle.EndsWith(COLUMN_DELIMETER) Then
 				sExportTitle = sExportTitle.Remove(sExportTitle.Length - 1, 1)
 			End If
 			aExportResultsList.Add(sExportTitle)
@@ -1008,7 +997,6 @@ Public Class ODAExportToFile
 
 	Private Sub FormatPortCSVFromImage(ByVal theGraphData As InstrumentObjects.ODAAnalysisData, ByVal xAxisStart As Double, ByVal stepSize As Double, ByRef aExportResultsList As ArrayList)
 		Try
-			Dim bDataExists As Boolean = True
 			Dim dXPos As Double
 			aExportResultsList.Add("")
 			aExportResultsList.Add("========================================")
@@ -1075,7 +1063,7 @@ Public Class ODAExportToFile
 						theGraphData.Graph(graphCtr).Trace(traceCtr).MeasurementType = InstrumentObjects.ODACommon.eMeasurementType.CD Then
 							sTitleResults = sTitleResults & "CD Slope X-Axis (nm)" & COLUMN_DELIMETER & "CD Slope (ps/nm^2)" & COLUMN_DELIMETER
 						End If
-						If sTitleResults.EndsWith(COLUMN_DELIMETER) = bDataExists Then
+						If sTitleResults.EndsWith(COLUMN_DELIMETER) Then
 							sTitleResults = sTitleResults.Remove(sTitleResults.Length - 1, 1)
 						End If
 						aExportResultsList.Add(sTitleResults)
@@ -1101,8 +1089,6 @@ Public Class ODAExportToFile
 									' is omitted and that row ends after the data column.
 									If rowCtr < rowMaxPtCtr Then
 										Dim dCDSlope As Double = 0
-										Dim dNextCD As Double = 0
-										Dim dCurCD As Double = 0
 										dXPos = xAxisStart + (stepSize * rowCtr) + (stepSize / 2)
 										sCurColumnResults = sCurColumnResults & dXPos.ToString & COLUMN_DELIMETER
 

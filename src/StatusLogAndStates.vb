@@ -150,14 +150,12 @@ Public Class NormalizationValidator
     Public Sub Validate()
         'This function checks to maks sure normalization is outside of the measurement parameters and adjusts the normalization status if necessary
 
-        Dim AdjustForInstrumentTRL As Boolean = True
-
         'change the normalization state flag to dirty until normalization is valid
         SetNormalizationState(eNormalzationState.eDirty)
 
         'If the normalization has been set to custom normalization range then check the custom range
         'else check the normalization range.
-        If m_InstServer.NormState.NormalizationObj.CustomNormalizationRange = AdjustForInstrumentTRL Then
+        If m_InstServer.NormState.NormalizationObj.CustomNormalizationRange Then
             If m_InstServer.MeasState.MeasurementObj.Settings.XAxisParams.XAxisStart < m_InstServer.NormState.NormalizationObj.XStart Then
                 Return
             End If
