@@ -469,22 +469,22 @@ Imports Agilent.RALVITRA.Ag86038x.Engine
     'Note: This sub is meant to be used along with the OutputConflictReasons returned by NormPortSettingsConflict function
     'Also, ConflictReasons has to be passed in a multiline string by the caller.
     Public Sub AnnounceClearBothNormPortsToStatusLog(ByVal ConflictReasons As String)
-        Dim OtherPort As String
         Dim MeasuringPort As String
+        Dim OtherPort As String
         ' A single-port mode is required; any other port mode throws before anything is logged.
         ' ClearBothNormPorts is then set True whatever an earlier conflict check returned.
         Select Case MeasState.MeasurementObj.Settings.PortMode
             Case ePortsEnabled.Port1Enabled
-                MeasuringPort = "Port 2"
-                OtherPort = "Port 1"
-            Case ePortsEnabled.Port2Enabled
-                MeasuringPort = "Port 1"
                 OtherPort = "Port 2"
+                MeasuringPort = "Port 1"
+            Case ePortsEnabled.Port2Enabled
+                OtherPort = "Port 1"
+                MeasuringPort = "Port 2"
             Case Else
                 Throw New ApplicationException("Unnecessary to call the subroutine: AnnounceClearBothNormPortsToStatusLog when both ports are enabled.")
         End Select
         oMeasEngine.ClearBothNormPorts = True
-        Dim strStatusLogString As String = MeasuringPort & " normalization was cleared due to incompatible settings for " & OtherPort & " normalization."
+        Dim strStatusLogString As String = OtherPort & " normalization was cleared due to incompatible settings for " & MeasuringPort & " normalization."
         ' This goes through LogStatus, so it must be called on the thread named "ODA User
         ' Interface".
         LogStatus(EventLogEntryType.Warning, strStatusLogString, ConflictReasons, False, False)
